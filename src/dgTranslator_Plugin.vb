@@ -308,6 +308,10 @@ Public Class dgTranslator_Plugin
             If custcfg.DATE_COL.column_index > -1 Then date_col_index = custcfg.DATE_COL.column_index
             If custcfg.TIME_COL.column_index > -1 Then time_col_index = custcfg.TIME_COL.column_index
             If custcfg.COL_FIRSTMEAS > -1 Then firstmeas_col_index = custcfg.COL_FIRSTMEAS - 1 'array is 0 based - config is 1 based.
+            If custcfg.COL_LASTMEAS > -1 Then lastmeas_col_index = custcfg.COL_LASTMEAS
+            DATE_PARSING_FORMAT = custcfg.DATE_COL.format_string
+            TIME_PARSING_FORMAT = custcfg.TIME_COL.format_string
+            SAMPLE_DATE_FORMAT = custcfg.DATETIME_COL.format_string
 
             AddStatusLog(" ReadConfig() Ok", LogFile, dcs_Stdio.dcsLogLevel.extensive)
         Else
@@ -764,9 +768,9 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         End If
 
                         ' With a first-measure column, every non-blank header cell from there to
-                        ' the end becomes a feature, and named Q_MEAS columns are not used.
-                        ' lastmeas_col_index is only set here, so the range always ends at the
-                        ' last header cell. First column 4 with 8 cells covers indexes 3 to 7.
+                        ' the last-measure column becomes a feature, and named Q_MEAS columns are
+                        ' not used. Without a last-measure column the range ends at the last
+                        ' header cell. First column 4 with 8 cells covers indexes 3 to 7.
                         If firstmeas_col_index >= 0 Then
                             'AUX_COL_lst: these columns were handled already (see aux_headers_lst())
                             'FEATURE_COL_lst: these columns are mapped already
@@ -1163,7 +1167,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
         Public DELIMITER As String = ","
         Public TABLE_SAMPLESBYROW As Integer
         Public DATAHEADER_ROWNUM As Integer 'the row that we expect to start the header 
-        Public DATAHEADER_ROWSTRING As Integer 'the row that we expect to start the header 'alternative to DATAHEADER_ROWNUM
+        Public DATAHEADER_ROWSTRING As String 'the row that we expect to start the header 'alternative to DATAHEADER_ROWNUM
         Public JSN_COL As New column_mapping_cls
         Public DATE_COL As New column_mapping_cls
         Public TIME_COL As New column_mapping_cls
@@ -1227,6 +1231,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                     DATAHEADER_ROWNUM = Convert.ToInt32(rownum)
                                 Else
                                     DATAHEADER_ROWSTRING = rownum
+                                    DATAHEADER_ROWNUM = -1
                                 End If
                                 bIs_header_pstn_line = True
 
@@ -1358,11 +1363,9 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                         'handle all other aux types of fields
                                         If sfields(descr_col_no).StartsWith("AUX") Or sfields(descr_col_no).StartsWith("Q_AUX") Then
                                             'aux type of field
-                                            If AUX_COL_lst.Count <= MAX_AUX_FIELDS Then
-                                                ' The count is tested before adding, so
-                                                ' MAX_AUX_FIELDS + 1 columns are kept: with the
-                                                ' limit of 10, eleven aux lines are accepted and the
-                                                ' twelfth is dropped.
+                                            If AUX_COL_lst.Count < MAX_AUX_FIELDS Then
+                                                ' At most MAX_AUX_FIELDS columns are kept; later aux
+                                                ' lines are dropped.
                                                 Dim auxcol As New column_mapping_cls
                                                 auxcol.column_header_text = sfields(index_col_no)
                                                 auxcol.data_type = "AUX"
@@ -1390,7 +1393,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                 ' A JSN mapping is required. Without it ReadConfig returns -1, and dgTranslate
                 ' then throws.
                 If String.IsNullOrEmpty(JSN_COL.column_header_text) Then Throw New Exception("JSN/SERIAL not mapped.")
-                If Not (String.IsNullOrEmpty(DATE_COL.column_header_text) Or String.IsNullOrEmpty(DATETIME_COL.column_header_text)) Then Throw New Exception("DATE/TIME not mapped.")
+                If String.IsNullOrEmpty(DATE_COL.column_header_text) And String.IsNullOrEmpty(DATETIME_COL.column_header_text) Then Throw New Exception("DATE/TIME not mapped.")
                 ' Features need either named Q_MEAS columns or a first-measure column number.
                 If FEATURE_COL_lst.Count = 0 And COL_FIRSTMEAS < 0 Then Throw New Exception("FEATURE DATA columns not mapped.")
             Catch ex As Exception

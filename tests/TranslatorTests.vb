@@ -17,4 +17,54 @@ Public Class TranslatorTests
         Assert.Equal({"1.5", "2.25", "1.75", "99999999"}, lines.Select(Function(f) f(8)))
         Assert.Equal("Actual", lines(0)(9))
     End Sub
+
+    Private Shared Function Cfg(ParamArray lines() As String) As String
+        Return String.Join(vbLf, lines) & vbLf
+    End Function
+
+    <Fact>
+    Public Sub HeaderRowIsFoundByItsText()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,Serial", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "FIRST,Q_MEASSTARTCOLUMN,3"),
+                                     "Title" & vbLf & "Notes" & vbLf & "Serial,Date,D1" & vbLf & "A1,13/01/2026,1.5" & vbLf)
+        Dim sample = run.Translate().Single()
+        Assert.Equal("A1", sample.S_SequenceNumber)
+        Assert.Equal(1, sample.Status)
+    End Sub
+
+    <Fact>
+    Public Sub ConfigMustMapJsnAndDateOrDateTime()
+        Dim both As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Stamp,Q_DATETIME,", "M1,Q_MEAS,"),
+                                      "Serial,Date,Stamp,M1" & vbLf & "A1,13/01/2026,,2" & vbLf)
+        Assert.Equal(1, both.Translate().Single().Status)
+        Dim noDate As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "M1,Q_MEAS,"), "Serial,M1" & vbLf & "A1,2" & vbLf)
+        Assert.Equal("Error in config file", Assert.Throws(Of Exception)(Sub() noDate.Translate()).Message)
+        Dim noJsn As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Date,Q_DATE,", "M1,Q_MEAS,"), "Date,M1" & vbLf & "13/01/2026,2" & vbLf)
+        Assert.Equal("Error in config file", Assert.Throws(Of Exception)(Sub() noJsn.Translate()).Message)
+    End Sub
+
+    <Fact>
+    Public Sub FeatureColumnsEndAtTheLastMeasureColumn()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "FIRST,Q_MEASSTARTCOLUMN,3", "4,Q_MEASLASTCOLUMN,"),
+                                     "Serial,Date,D1,D2,Note" & vbLf & "A1,13/01/2026,1,2,x" & vbLf)
+        Assert.Equal(2, run.Translate().Single().FeaturesRead)
+        Assert.Equal({"D1", "D2"}, run.Written(".db.csv").Select(Function(l) l.Split(","c)(3)))
+    End Sub
+
+    <Fact>
+    Public Sub DateAndTimeFormatsComeFromTheConfig()
+        Dim split As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,dd.MM.yyyy", "Time,Q_TIME,HH.mm", "M1,Q_MEAS,"),
+                                       "Serial,Date,Time,M1" & vbLf & "A1,13.01.2026,08.15,2" & vbLf)
+        Assert.Equal(New Date(2026, 1, 13, 8, 15, 0), split.Translate().Single().S_DateTime)
+        Dim joined As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Stamp,Q_DATETIME,yyyyMMddHHmm", "M1,Q_MEAS,"),
+                                        "Serial,Stamp,M1" & vbLf & "A1,202601130815,2" & vbLf)
+        Assert.Equal(New Date(2026, 1, 13, 8, 15, 0), joined.Translate().Single().S_DateTime)
+    End Sub
+
+    <Fact>
+    Public Sub AtMostTenAuxColumnsAreKept()
+        Dim auxLines = Enumerable.Range(1, 11).Select(Function(i) "X" & i & ",Q_AUX,")
+        Dim run As New TranslatorRun(Cfg({"HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "M1,Q_MEAS,"}.Concat(auxLines).ToArray()),
+                                     "Serial,Date,M1" & vbLf & "A1,13/01/2026,2" & vbLf)
+        Assert.Equal(10, run.Translate().Single().S_LIST_AUX_HEADERS.Count)
+    End Sub
 End Class
