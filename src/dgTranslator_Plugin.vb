@@ -222,7 +222,7 @@ Public Class dgTranslator_Plugin
             Return -1
         End Try
 
-        Dim DATE_FORMAT As String = "dd/MM/yyyy HH: mm:ss" 'default value - you can override this with settings from the Defaults section of the config file
+        Dim DATE_FORMAT As String = "dd/MM/yyyy HH:mm:ss" 'default value - you can override this with settings from the Defaults section of the config file
         AddStatusLog("   Expecting date time in format: " & DATE_FORMAT, LogFile, dcs_Stdio.dcsLogLevel.minimal)
 
 
@@ -277,6 +277,7 @@ Public Class dgTranslator_Plugin
         ' The source file's write time is the fallback sample date when a row has no date or its
         ' date cannot be parsed.
         LastWriteTime = System.IO.File.GetLastWriteTime(_strOrigFileName).ToString
+        Dim FileWriteTime As String = LastWriteTime
         Dim S_DateTime As DateTime = Now() 'will b e overriden by the JSN date/time in the file itself
 
         Dim JSN_col_index = -1
@@ -482,6 +483,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
 
                         linebreak = strDataHeader(JSN_col_index)
                         datestring = ""
+                        LastWriteTime = FileWriteTime
 
                         If create_dgtrace_file = True Then
                             dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(JSN_col_index).ColumnStart, parse_array(JSN_col_index).ColumnEnd, "JSN", TRACE_COLOR)
@@ -502,7 +504,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                                                                      parse_array(time_col_index).ColumnEnd, "TIME", TRACE_COLOR)
                                 End If
                             End If
-                            datestring = datevalue.Trim & " " & timevalue.Trim
+                            If datevalue.Trim.Length > 0 Then datestring = datevalue.Trim & " " & timevalue.Trim
                             If create_dgtrace_file = True Then
                                 dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(date_col_index).ColumnStart, _
                                                                                  parse_array(date_col_index).ColumnEnd, "DATE", TRACE_COLOR)
@@ -534,9 +536,8 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                             End If
                             Dim dtime As New Date
                             ' An exact match with the invariant culture is tried first, then a
-                            ' free invariant parse. LastWriteTime is not reset per row, so after a
-                            ' failed parse it still holds the last parsed row's date, or the file
-                            ' time if no row has parsed yet.
+                            ' free invariant parse. LastWriteTime is reset to the file time for
+                            ' each row, so a row whose date fails to parse gets the file time.
                             If Date.TryParseExact(datestring, DATE_FORMAT, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtime) Then
                                 LastWriteTime = dtime.ToString
                             Else
@@ -932,9 +933,8 @@ HandleStartData:        'add all the samples as samples with new measurement ind
         If str.Trim.Contains(" ") Then
             str = str.Split(" "c)(0)
         End If
-        ' Parsing uses the current culture. A failed parse sets tmpval to 0, so non-numeric text
-        ' yields 0 rather than defval; only a blank cell yields defval.
-        Double.TryParse(str.Trim, tmpval)
+        ' Parsing uses the current culture. Blank or non-numeric text yields defval.
+        If Not Double.TryParse(str.Trim, tmpval) Then tmpval = defval
         _cdbl = tmpval
     End Function
 

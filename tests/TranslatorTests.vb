@@ -67,4 +67,22 @@ Public Class TranslatorTests
                                      "Serial,Date,M1" & vbLf & "A1,13/01/2026,2" & vbLf)
         Assert.Equal(10, run.Translate().Single().S_LIST_AUX_HEADERS.Count)
     End Sub
+
+    <Fact>
+    Public Sub DatesAreDayFirstAndUnreadableOnesTakeTheFileTime()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Time,Q_TIME,", "M1,Q_MEAS,"),
+                                     "Serial,Date,Time,M1" & vbLf & "A1,13/01/2026,08:15:00,1" & vbLf & "A2,05/02/2026,09:00:00,1" & vbLf &
+                                     "A3,someday,,1" & vbLf & "A4,,,1" & vbLf)
+        Dim fileTime As New Date(2025, 6, 1, 12, 0, 0)
+        IO.File.SetLastWriteTime(run.DataFile, fileTime)
+        Assert.Equal({New Date(2026, 1, 13, 8, 15, 0), New Date(2026, 2, 5, 9, 0, 0), fileTime, fileTime}, run.Translate().Select(Function(s) s.S_DateTime))
+    End Sub
+
+    <Fact>
+    Public Sub ActualsTakeTheLeadingNumberElseTheNullValue()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "M1,Q_MEAS,", "M2,Q_MEAS,", "M3,Q_MEAS,"),
+                                     "Serial,Date,M1,M2,M3" & vbLf & "A1,13/01/2026,12.5 mm,n/a," & vbLf)
+        run.Translate()
+        Assert.Equal({"12.5", "99999999", "99999999"}, run.Written(".db.csv").Select(Function(l) l.Split(","c)(8)))
+    End Sub
 End Class
