@@ -552,7 +552,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
 
                         'insert every sample date information into the array:
                         'new code to store the aux values in a list
-                        S_LIST_AUX_VALUES.Clear()
+                        S_LIST_AUX_VALUES = New ArrayList
                         Dim aux_val As String
                         ' There is one value per configured aux column in config order, so values
                         ' line up with S_LIST_AUX_HEADERS by position. A column not found on the

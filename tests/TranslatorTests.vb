@@ -5,17 +5,20 @@ Public Class TranslatorTests
 
     <Fact>
     Public Sub ActualLoadMakesOneExportedSamplePerDataRow()
-        Dim run As New TranslatorRun(Config, Header & "A1,13/01/2026,08:15:00,Ann,1.5,2.25" & vbLf & "A2,14/01/2026,09:00:00,Bob,1.75," & vbLf)
+        Dim run As New TranslatorRun(Config, Header & "A1,13/01/2026,08:15:00,Ann,1.5,2.25" & vbLf & vbLf & ",skipped" & vbLf & "A2,14/01/2026,09:00:00,Bob,1.75," & vbLf)
         Dim samples = run.Translate()
 
-        Assert.Equal(2, samples.Length)
         Assert.Equal({"A1", "A2"}, samples.Select(Function(s) s.S_SequenceNumber))
+        Assert.Equal({New Date(2026, 1, 13, 8, 15, 0), New Date(2026, 1, 14, 9, 0, 0)}, samples.Select(Function(s) s.S_DateTime))
+        Assert.Equal({"Operator"}, samples(0).S_LIST_AUX_HEADERS.Cast(Of String))
+        Assert.Equal({"Ann", "Bob"}, samples.Select(Function(s) s.S_LIST_AUX_VALUES(0)))
         Assert.All(samples, Sub(s) Assert.Equal(1, s.Status))
+        Assert.All(samples, Sub(s) Assert.Equal(2, s.FeaturesLoaded))
         Dim lines = run.Written(".db.csv").Select(Function(l) l.Split(","c)).ToArray()
         Assert.Equal({"A1", "A1", "A2", "A2"}, lines.Select(Function(f) f(0)))
         Assert.Equal({"BORE_X", "BORE_Y", "BORE_X", "BORE_Y"}, lines.Select(Function(f) f(3)))
         Assert.Equal({"1.5", "2.25", "1.75", "99999999"}, lines.Select(Function(f) f(8)))
-        Assert.Equal("Actual", lines(0)(9))
+        Assert.Equal({"Actual", "Ann"}, lines(0).Skip(9))
     End Sub
 
     Private Shared Function Cfg(ParamArray lines() As String) As String
