@@ -88,4 +88,108 @@ Public Class TranslatorTests
         run.Translate()
         Assert.Equal({"12.5", "99999999", "99999999"}, run.Written(".db.csv").Select(Function(l) l.Split(","c)(8)))
     End Sub
+
+    Const TwoRows As String = Header & "A1,13/01/2026,08:15:00,Ann,1.5,2.25" & vbLf & "A2,14/01/2026,09:00:00,Bob,1.75,2" & vbLf
+
+    <Fact>
+    Public Sub NominalLoadExportsTheFirstRowAsNominalAndWritesNomFile()
+        Dim run As New TranslatorRun(Config, TwoRows)
+        run.Plugin._HeaderRec.IsNominal = 1
+        Assert.Equal("A1", run.Translate().Single().S_SequenceNumber)
+        Assert.All(run.Written(".db.csv"), Sub(l) Assert.Contains(",Nominal,", l))
+        Assert.Equal({"A1,1.5", "A1,2.25"}, run.Written(".NOM").Select(Function(l) l.Split(","c)(0) & "," & l.Split(","c)(7)))
+    End Sub
+
+    <Fact>
+    Public Sub ValidationRuleTwoWritesActlFile()
+        Dim run As New TranslatorRun(Config, TwoRows)
+        run.Plugin._ValidationRule_ID = 2
+        run.Translate()
+        Assert.Equal({"A1", "A1", "A2", "A2"}, run.Written(".ACTL").Select(Function(l) l.Split(","c)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub TraceReportsTheCellSpansOfTheFirstRow()
+        Dim run As New TranslatorRun(Config, TwoRows)
+        run.Plugin._HeaderRec.defOutFileType = "dgouthtml"
+        Dim message = run.Translate().Single().ReportSentMessage
+        Assert.Contains("1,0,5,JSN,class='trace';", message)
+        Assert.Contains("2,0,1,JSN,class='trace';", message)
+        Assert.Contains("2,27,29,Actual,class='actl';", message)
+    End Sub
+
+    <Fact>
+    Public Sub StatusLogHoldsMessagesUpToTheHostsLevel()
+        Dim run As New TranslatorRun(Config, TwoRows)
+        dcsGrabEngNET.GrabEng.glbDebugLev = 1
+        Try
+            run.Translate()
+        Finally
+            dcsGrabEngNET.GrabEng.glbDebugLev = 0
+        End Try
+        Dim log = IO.File.ReadAllText(run.Plugin.LogFile)
+        Assert.Contains("Translator:dgQdm_DB1_Bv.1.0.0.3", log)
+        Assert.DoesNotContain("DEBUG", log)
+    End Sub
+
+    <Fact>
+    Public Sub NoConfigFileReturnsMinusOneAndNoSample()
+        Dim run As New TranslatorRun(Config, TwoRows)
+        run.Plugin._HeaderRec.defPLANT = "PLANT 3"
+        run.Translate()
+        run.Plugin._HeaderRec.defPLANT = "CFG_MACRO_FILE:" & run.DataFile & ".missing"
+        Dim missing As Integer = run.Plugin.Translate(run.Samples)
+        Assert.Equal({-1, -1}, {run.Result, missing})
+        Assert.Null(run.Samples)
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableExportMarksOneSampleWithStatusMinusNine()
+        Dim unmapped = New TranslatorRun(Config, "Line export" & vbLf & "Id,When,Time,Who,BORE_X" & vbLf & "A1,13/01/2026,08:15:00,Ann,1.5" & vbLf).Translate().Single()
+        Assert.Equal(-9, unmapped.Status)
+        Assert.EndsWith("error: Data file format does not match expected mapping", unmapped.ReportSentMessage)
+        Dim headerless = New TranslatorRun(Config, "Line export" & vbLf).Translate().Single()
+        Assert.Equal(-9, headerless.Status)
+        Assert.EndsWith("error: No samples found", headerless.ReportSentMessage)
+    End Sub
+
+    <Fact>
+    Public Sub TranslatingTheSameFileTwiceReportsAPossibleDuplicate()
+        Dim run As New TranslatorRun(Config, TwoRows)
+        run.Translate()
+        Dim again = run.Translate()
+        Assert.All(again, Sub(s) Assert.Equal(0, s.Status))
+        Assert.Contains("Possible duplicate file", again(0).ReportSentMessage)
+        Assert.Equal(4, run.Written(".db.csv").Length)
+    End Sub
+
+    <Fact>
+    Public Sub BatchComesFromTheUploadPathElseTheBatchColumn()
+        Dim lotConfig = Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Lot,Q_BATCH", "M1,Q_MEAS,")
+        Dim data = "Serial,Date,Lot,M1" & vbLf & "A1,13/01/2026,42,1" & vbLf & "A2,13/01/2026,LotB,1" & vbLf
+        Dim fromColumn As New TranslatorRun(lotConfig, data)
+        fromColumn.Translate()
+        Assert.Equal({";BATCHID:42", ";BATCHONLY:LotB"}, fromColumn.Written(".db.csv").Select(Function(l) l.Split(","c)(2)))
+        Dim fromPath As New TranslatorRun(lotConfig, data)
+        fromPath.Plugin._HeaderRec.defPath = "Line3;BATCHID:7"
+        fromPath.Translate()
+        Assert.Equal({";Line3;BATCHID:7", ";Line3;BATCHID:7"}, fromPath.Written(".db.csv").Select(Function(l) l.Split(","c)(2)))
+    End Sub
+
+    <Fact>
+    Public Sub FeatureHeadersAreSplitIntoNameAndRenamedDirection()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Q_MEASPARSING,Q_FEATNAME,_,",
+                                         "X,Q_ATTRIBRENAME,X position", "FIRST,Q_MEASSTARTCOLUMN,3"),
+                                     "Serial,Date,BORE_X,BORE_Y,FLAT" & vbLf & "A1,13/01/2026,1,2,3" & vbLf)
+        run.Translate()
+        Assert.Equal({"BORE,X position", "BORE,Y", "FLAT,m"}, run.Written(".db.csv").Select(Function(l) String.Join(",", l.Split(","c), 3, 2)))
+    End Sub
+
+    <Fact>
+    Public Sub NamedFeatureColumnsMissingFromTheHeaderAreSkipped()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "M1,Q_MEAS,", "M9,Q_MEAS,"),
+                                     "Serial,Date,M1" & vbLf & "A1,13/01/2026,1" & vbLf)
+        Dim sample = run.Translate().Single()
+        Assert.Equal({1, 1}, {sample.Status, sample.FeaturesRead})
+    End Sub
 End Class
