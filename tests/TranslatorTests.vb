@@ -1,6 +1,5 @@
 Public Class TranslatorTests
-    Const Config As String = "HEADER ROW,2" & vbLf & "DATA,QDMMAPPING" & vbLf & "Serial,Q_JSN," & vbLf & "Date,Q_DATE," & vbLf &
-                             "Time,Q_TIME," & vbLf & "Operator,Q_AUX," & vbLf & "FIRST,Q_MEASSTARTCOLUMN,5" & vbLf
+    Shared ReadOnly Config As String = Cfg("HEADER ROW,2", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Time,Q_TIME,", "Operator,Q_AUX,", "FIRST,Q_MEASSTARTCOLUMN,5")
     Const Header As String = "Line export" & vbLf & "Serial,Date,Time,Operator,BORE_X,BORE_Y" & vbLf
 
     <Fact>
