@@ -942,8 +942,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
     Private Function exportSample(ByRef measListI As List(Of meas_with_index), ByRef SampleArray() As ErrorsAndEvents.Dcs_DataPullSession_ChildInfo, _
                                     ByRef currentSample As Integer, ByRef MeasDate As DateTime, _
                                             ByVal SampleJSN As String, ByVal newdefheader As PluginInterface.PluginCommon.HeadRecType) As Integer
-        ' Errors below are only logged, so -1 is returned when anything fails before ExportData
-        ' returns.
+        ' Errors below are logged and passed on, so dgTranslate marks the sample with status -9.
         Dim rVal As Integer = -1
         Dim bGather_nominal_info As Integer = 1
 
@@ -1009,6 +1008,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
             End If
         Catch ex As Exception
             AddStatusLog("error during exportSample: " & ex.Message, LogFile)
+            Throw
         End Try
 
         exportSample = rVal

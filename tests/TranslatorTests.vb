@@ -143,13 +143,16 @@ Public Class TranslatorTests
     End Sub
 
     <Fact>
-    Public Sub UnreadableExportMarksOneSampleWithStatusMinusNine()
+    Public Sub UnreadableOrUnexportableFileMarksOneSampleWithStatusMinusNine()
         Dim unmapped = New TranslatorRun(Config, "Line export" & vbLf & "Id,When,Time,Who,BORE_X" & vbLf & "A1,13/01/2026,08:15:00,Ann,1.5" & vbLf).Translate().Single()
         Assert.Equal(-9, unmapped.Status)
         Assert.EndsWith("error: Data file format does not match expected mapping", unmapped.ReportSentMessage)
         Dim headerless = New TranslatorRun(Config, "Line export" & vbLf).Translate().Single()
         Assert.Equal(-9, headerless.Status)
         Assert.EndsWith("error: No samples found", headerless.ReportSentMessage)
+        Dim failedExport As New TranslatorRun(Config, TwoRows)
+        failedExport.Plugin._HeaderRec.defOutFileName = IO.Path.Combine(failedExport.Folder, "missing", "db.csv")
+        Assert.Equal(-9, failedExport.Translate().Single().Status)
     End Sub
 
     <Fact>
