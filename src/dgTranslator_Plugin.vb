@@ -579,7 +579,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                 ' and the cell is then ignored.
                                 If batchID_from_uploadname = False Then
                                     If tmp_batchname.Contains("_") Then
-                                        Dim tmpJSN As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_") - 1)
+                                        Dim tmpJSN As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_"))
                                         Dim newJSN As Integer = -1
                                         If Not Int32.TryParse(tmpJSN, newJSN) Then
                                             JSN_as_int64 = newJSN
