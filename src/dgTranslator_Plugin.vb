@@ -581,9 +581,9 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                     If tmp_batchname.Contains("_") Then
                                         Dim tmpJSN As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_"))
                                         Dim newJSN As Integer = -1
-                                        If Not Int32.TryParse(tmpJSN, newJSN) Then
+                                        If Int32.TryParse(tmpJSN, newJSN) Then
                                             JSN_as_int64 = newJSN
-                                            'no change to the tmp_batchname variable - it is a true string
+                                            'a number before the underscore is cut off as the batch number; text before it stays in the name
                                             tmp_batchname = tmp_batchname.Substring(tmp_batchname.IndexOf("_"))
                                         End If
                                     End If
