@@ -425,7 +425,7 @@ Public Class dgTranslator_Plugin
 
             Dim _ColumnCount_Max As Integer = -1
 
-            Using rStr As New StreamReader(FileName)
+            Using rStr As New StreamReader(FileName, FileEncoding)
 
                 ' record_count is set back to -1 here, so the first data row raises it to 0 and
                 ' replaces the initial entry in slot 0. If the header row is never matched,

@@ -188,9 +188,9 @@ Public Class TranslatorTests
     End Sub
 
     <Fact>
-    Public Sub NamedFeatureColumnsMissingFromTheHeaderAreSkipped()
-        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "M1,Q_MEAS,", "M9,Q_MEAS,"),
-                                     "Serial,Date,M1" & vbLf & "A1,13/01/2026,1" & vbLf)
+    Public Sub NamedFeatureColumnsAreMatchedInTheLatin1ExportAndMissingOnesSkipped()
+        Dim run As New TranslatorRun(Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Höhe,Q_MEAS,", "M9,Q_MEAS,"), "")
+        IO.File.WriteAllText(run.DataFile, "Serial,Date,Höhe" & vbLf & "A1,13/01/2026,1" & vbLf, Text.Encoding.GetEncoding("iso-8859-1"))
         Dim sample = run.Translate().Single()
         Assert.Equal({1, 1}, {sample.Status, sample.FeaturesRead})
     End Sub
