@@ -41,10 +41,9 @@ Module dcs_Stdio
         'CHECK LOGFILE FOR A DATE 
         If IO.File.Exists(logfile) = True Then
             If IO.File.GetLastWriteTime(logfile).Date < Today.Date Then
-                ' The suffix is the last-write date as a culture-dependent short date with only
-                ' "/" removed. File.Move throws if that name already exists, for example on a
-                ' second rotation of the same day.
-                System.IO.File.Move(logfile, logfile & "_" & Replace(IO.File.GetLastWriteTime(logfile).Date.ToShortDateString, "/", ""))
+                ' The suffix is the last-write date as yyyyMMdd, one name per day. File.Move throws
+                ' if that name already exists, for example on a second rotation of the same day.
+                System.IO.File.Move(logfile, logfile & "_" & IO.File.GetLastWriteTime(logfile).ToString("yyyyMMdd"))
             End If
         End If
     End Sub
