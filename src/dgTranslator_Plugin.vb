@@ -563,7 +563,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                 aux_val = strDataHeader(aux_col.column_index).Trim
                             End If
                             S_LIST_AUX_VALUES.Add(aux_val)
-                            If create_dgtrace_file = True Then
+                            If create_dgtrace_file = True AndAlso aux_col.column_index >= 0 Then
                                 dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(aux_col.column_index).ColumnStart, _
                                                                                  parse_array(aux_col.column_index).ColumnEnd, "AUX Value", TRACE_COLOR)
                             End If
@@ -753,7 +753,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                             Else
                                 S_LIST_AUX_HEADERS.Add(auxcol_item.column_header_text)
                             End If
-                            If create_dgtrace_file = True Then
+                            If create_dgtrace_file = True AndAlso auxcol_item.column_index >= 0 Then
                                 dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(auxcol_item.column_index).ColumnStart, _
                                                                                      parse_array(auxcol_item.column_index).ColumnEnd, auxcol_item.column_header_text, TRACE_COLOR)
                             End If
@@ -890,9 +890,9 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                 If SampleArray(i) Is Nothing Then
                     AddStatusLog("###DEBUG### SAMPLE:" & i & " is nothing.", LogFile, dcs_Stdio.dcsLogLevel.level1)
                 ElseIf SampleArray(i).S_SequenceNumber Is Nothing Then
-                    AddStatusLog("###DEBUG### SampleArray(" & record_count & ").S_SequenceNumber=NOTHING", LogFile, dcs_Stdio.dcsLogLevel.level1)
+                    AddStatusLog("###DEBUG### SampleArray(" & i & ").S_SequenceNumber=NOTHING", LogFile, dcs_Stdio.dcsLogLevel.level1)
                 Else
-                    AddStatusLog("###DEBUG### SampleArray(" & record_count & ").S_SequenceNumber=" & SampleArray(record_count).S_SequenceNumber, LogFile, dcs_Stdio.dcsLogLevel.level1)
+                    AddStatusLog("###DEBUG### SampleArray(" & i & ").S_SequenceNumber=" & SampleArray(i).S_SequenceNumber, LogFile, dcs_Stdio.dcsLogLevel.level1)
                 End If
             Next
         End Try
@@ -952,7 +952,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
             ' the same objects that the next row overwrites.
             Dim MeasArray() As ErrorsAndEvents.Dcs_DataPullSessionInfo.MEASTYPE = measListI.ToArray
 
-            If MeasArray.Length < 0 Then
+            If MeasArray.Length = 0 Then
                 'no data points were exported
                 Throw New Exception("No measurements found")
             End If
