@@ -583,7 +583,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                         Dim newJSN As Integer = -1
                                         If Int32.TryParse(tmpJSN, newJSN) Then
                                             JSN_as_int64 = newJSN
-                                            'a number before the underscore is cut off as the batch number; text before it stays in the name
+                                            'a number before the underscore becomes the batch number and is cut from the name
                                             tmp_batchname = tmp_batchname.Substring(tmp_batchname.IndexOf("_"))
                                         End If
                                     End If
