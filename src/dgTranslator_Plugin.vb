@@ -583,8 +583,8 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                         Dim newJSN As Integer = -1
                                         If Int32.TryParse(tmpJSN, newJSN) Then
                                             JSN_as_int64 = newJSN
-                                            'a number before the underscore becomes the batch number and is cut from the name
-                                            tmp_batchname = tmp_batchname.Substring(tmp_batchname.IndexOf("_"))
+                                            'a number before the underscore becomes the batch number, and the name after it is dropped
+                                            tmp_batchname = tmpJSN
                                         End If
                                     End If
                                     Try

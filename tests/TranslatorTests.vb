@@ -168,10 +168,10 @@ Public Class TranslatorTests
     <Fact>
     Public Sub BatchComesFromTheUploadPathElseTheBatchColumn()
         Dim lotConfig = Cfg("HEADER ROW,1", "DATA,QDMMAPPING", "Serial,Q_JSN,", "Date,Q_DATE,", "Lot,Q_BATCH", "M1,Q_MEAS,")
-        Dim data = "Serial,Date,Lot,M1" & vbLf & "A1,13/01/2026,42,1" & vbLf & "A2,13/01/2026,LotB,1" & vbLf & "A3,13/01/2026,Lot_C,1" & vbLf & "A4,13/01/2026,_D,1" & vbLf
+        Dim data = "Serial,Date,Lot,M1" & vbLf & "A1,13/01/2026,42,1" & vbLf & "A2,13/01/2026,LotB,1" & vbLf & "A3,13/01/2026,Lot_C,1" & vbLf & "A4,13/01/2026,_D,1" & vbLf & "A5,13/01/2026,12_LotE,1" & vbLf
         Dim fromColumn As New TranslatorRun(lotConfig, data)
         fromColumn.Translate()
-        Assert.Equal({";BATCHID:42", ";BATCHONLY:LotB", ";BATCHONLY:Lot_C", ";BATCHONLY:_D"}, fromColumn.Written(".db.csv").Select(Function(l) l.Split(","c)(2)))
+        Assert.Equal({";BATCHID:42", ";BATCHONLY:LotB", ";BATCHONLY:Lot_C", ";BATCHONLY:_D", ";BATCHID:12"}, fromColumn.Written(".db.csv").Select(Function(l) l.Split(","c)(2)))
         Dim fromPath As New TranslatorRun(lotConfig, data)
         fromPath.Plugin._HeaderRec.defPath = "Line3;BATCHID:7"
         fromPath.Translate()
