@@ -582,8 +582,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                         Dim tmpJSN As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_"))
                                         Dim newJSN As Integer = -1
                                         If Int32.TryParse(tmpJSN, newJSN) Then
-                                            JSN_as_int64 = newJSN
-                                            'a number before the underscore becomes the batch number, and the name after it is dropped
+                                            'a number before the underscore becomes the batch number below, and the name after it is dropped
                                             tmp_batchname = tmpJSN
                                         End If
                                     End If
