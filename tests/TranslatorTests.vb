@@ -175,7 +175,7 @@ Public Class TranslatorTests
         Dim fromPath As New TranslatorRun(lotConfig, data)
         fromPath.Plugin._HeaderRec.defPath = "Line3;BATCHID:7"
         fromPath.Translate()
-        Assert.All(fromPath.Written(".db.csv"), Sub(l) Assert.Equal(";Line3;BATCHID:7", l.Split(","c)(2)))
+        Assert.Equal(Enumerable.Repeat(";Line3;BATCHID:7", 5), fromPath.Written(".db.csv").Select(Function(l) l.Split(","c)(2)))
     End Sub
 
     <Fact>
