@@ -582,7 +582,8 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                         Dim tmpJSN As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_"))
                                         Dim newJSN As Integer = -1
                                         If Int32.TryParse(tmpJSN, newJSN) Then
-                                            'a number before the underscore becomes the batch number below, and the name after it is dropped
+                                            JSN_as_int64 = newJSN
+                                            'a number before the underscore is the batch number, and the name after it is dropped
                                             tmp_batchname = tmpJSN
                                         End If
                                     End If
