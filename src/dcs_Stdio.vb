@@ -42,7 +42,7 @@ Module dcs_Stdio
         If IO.File.Exists(logfile) = True Then
             If IO.File.GetLastWriteTime(logfile).Date < Today.Date Then
                 ' The suffix is the last-write date as yyyyMMdd, one name per day. File.Move throws
-                ' if that name already exists, for example on a second rotation of the same day.
+                ' if that name already exists.
                 System.IO.File.Move(logfile, logfile & "_" & IO.File.GetLastWriteTime(logfile).ToString("yyyyMMdd"))
             End If
         End If
