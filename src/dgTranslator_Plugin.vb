@@ -287,7 +287,7 @@ Public Class dgTranslator_Plugin
         Dim firstmeas_col_index = -1
         Dim lastmeas_col_index = -1
         Dim S_SequenceNumber = ""
-        Dim linebreak As String = ""
+        Dim sample_jsn As String = ""
         Dim filebase As String = IO.Path.GetFileName(_strOrigFileName)
         Dim record_count As Integer = -1
         Dim S_LIST_AUX_HEADERS As New ArrayList
@@ -409,7 +409,7 @@ Public Class dgTranslator_Plugin
             SampleArray(record_count).InitChild(ConnString)
             If _HeaderRec.IsNominal = 1 Then SampleArray(record_count).LoadType = "Nominal" Else SampleArray(record_count).LoadType = "Actual"
 
-            SampleArray(record_count).S_SequenceNumber = linebreak
+            SampleArray(record_count).S_SequenceNumber = sample_jsn
             AddStatusLog("###DEBUG### LoadType=" & SampleArray(record_count).LoadType, LogFile, dcs_Stdio.dcsLogLevel.extensive)
             AddStatusLog("###DEBUG### S_SequenceNumber=" & SampleArray(record_count).S_SequenceNumber, LogFile, dcs_Stdio.dcsLogLevel.extensive)
 
@@ -481,7 +481,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         'parse the row data - for each row, the JSN = S_SEQUENCENUMBER, the date = 'S_datetime, 
                         ';%!; Parse the data
 
-                        linebreak = strDataHeader(JSN_col_index)
+                        sample_jsn = strDataHeader(JSN_col_index)
                         datestring = ""
                         LastWriteTime = FileWriteTime
 
@@ -630,7 +630,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         AddStatusLog("newHeader.defPath: " & newHeader.defPath, LogFile, dcs_Stdio.dcsLogLevel.extensive)
 
                         ' The raw JSN cell, untrimmed, becomes the sample's sequence number.
-                        SampleArray(record_count).S_SequenceNumber = linebreak
+                        SampleArray(record_count).S_SequenceNumber = sample_jsn
 
                         SampleArray(record_count).S_DateTime = LastWriteTime
 
