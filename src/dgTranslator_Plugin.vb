@@ -457,8 +457,7 @@ Public Class dgTranslator_Plugin
                         If linedata.Trim = "" Or linedata.Trim.StartsWith(",") = True Then Continue Do
                         ';%!;Load the meas name information'
 
-                        Dim strDataHeader() As String = linedata.Split(seperator_char)
-                        Dim _numCols As Integer = strDataHeader.GetUpperBound(0)
+                        aData = linedata.Split(seperator_char)
                         ' Each data row grows SampleArray by one, and the first row reuses slot 0.
                         record_count += 1 'start first sample
                         AddStatusLog("###DEBUG### currentSample=" & record_count, LogFile, dcs_Stdio.dcsLogLevel.extensive)
@@ -481,7 +480,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         'parse the row data - for each row, the JSN = S_SEQUENCENUMBER, the date = 'S_datetime, 
                         ';%!; Parse the data
 
-                        sample_jsn = strDataHeader(JSN_col_index)
+                        sample_jsn = aData(JSN_col_index)
                         datestring = ""
                         LastWriteTime = FileWriteTime
 
@@ -492,12 +491,12 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         ' neither mapped, datestring stays empty and the sample keeps
                         ' LastWriteTime.
                         If date_col_index >= 0 Then
-                            Dim datevalue As String = strDataHeader(date_col_index)
+                            Dim datevalue As String = aData(date_col_index)
                             ' With no time column or an empty time cell the sample gets midnight,
                             ' so a date alone still parses.
                             Dim timevalue As String = "00:00:00" 'this is the default value if no column is defined in the file for time
                             If time_col_index >= 0 Then
-                                Dim tmpval As String = strDataHeader(time_col_index)
+                                Dim tmpval As String = aData(time_col_index)
                                 If tmpval.Length > 0 Then timevalue = tmpval
                                 If create_dgtrace_file = True Then
                                     dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(time_col_index).ColumnStart, _
@@ -510,7 +509,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                                                                  parse_array(date_col_index).ColumnEnd, "DATE", TRACE_COLOR)
                             End If
                         ElseIf datetime_col_index >= 0 Then
-                            Dim datetimevalue As String = strDataHeader(datetime_col_index)
+                            Dim datetimevalue As String = aData(datetime_col_index)
                             If datetimevalue.Length > 0 Then datestring = datetimevalue
                             If create_dgtrace_file = True Then
                                 dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(datetime_col_index).ColumnStart, _
@@ -560,7 +559,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         For Each aux_col In custcfg.AUX_COL_lst
                             aux_val = ""
                             If aux_col.column_index >= 0 Then
-                                aux_val = strDataHeader(aux_col.column_index).Trim
+                                aux_val = aData(aux_col.column_index).Trim
                             End If
                             S_LIST_AUX_VALUES.Add(aux_val)
                             If create_dgtrace_file = True AndAlso aux_col.column_index >= 0 Then
@@ -572,7 +571,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         'handle batchname or batchID number overrides here
                         Dim batchname As String = ""
                         If batch_col_index >= 0 Then
-                            Dim tmp_batchname As String = strDataHeader(batch_col_index).Trim
+                            Dim tmp_batchname As String = aData(batch_col_index).Trim
                             If tmp_batchname.Length > 0 Then
                                 JSN_as_int64 = newBatchID 'reset the JSN to the original defaullt set
                                 ' A batch number from the upload path overrides the batch column,
@@ -639,7 +638,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                             ' Every feature's actual is overwritten from this row. An empty cell
                             ' gives dblNULLVALUE, and text after the first space is dropped, so
                             ' 12.5 mm reads as 12.5.
-                            meas_item.actl = _cdbl(strDataHeader(meas_item.Index), dblNULLVALUE)
+                            meas_item.actl = _cdbl(aData(meas_item.Index), dblNULLVALUE)
                             If create_dgtrace_file = True Then
                                 dgtrace_csv.AppendFormat("{0},{1},{2},{3},{4};", file_line_number - 1, parse_array(meas_item.Index).ColumnStart, _
                                                                                  parse_array(meas_item.Index).ColumnEnd, "Actual", MEASACTL_COLOR)
