@@ -361,10 +361,10 @@ Public Class dgTranslator_Plugin
         newHeader.IsNominal = defHeader.IsNominal 'IsNominal
 
         Dim newBatchID As Int32 = 1
-        ' JSN_as_int64 starts at 1 and is not reset per row. A row with an empty batch cell keeps
-        ' the previous row's value, and without a batch column every sample gets BATCHID:1 unless
-        ' the upload path named one.
-        Dim JSN_as_int64 As Int64 = newBatchID
+        ' batchID_as_int64 starts at 1 and is not reset per row. A row with an empty batch cell
+        ' keeps the previous row's value, and without a batch column every sample gets BATCHID:1
+        ' unless the upload path named one.
+        Dim batchID_as_int64 As Int64 = newBatchID
         'for each row - use  #8 to Parse out the date, time, JSN, and DESCRIPTION of each measurement...
         'if there is a date_time column/s - use that rather than the LastWriteTime
         Dim defpathnobatchID = newHeader.defPath
@@ -573,30 +573,30 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                         If batch_col_index >= 0 Then
                             Dim tmp_batchname As String = aData(batch_col_index).Trim
                             If tmp_batchname.Length > 0 Then
-                                JSN_as_int64 = newBatchID 'reset the JSN to the original defaullt set
+                                batchID_as_int64 = newBatchID 'reset the batch id to the original defaullt set
                                 ' A batch number from the upload path overrides the batch column,
                                 ' and the cell is then ignored.
                                 If batchID_from_uploadname = False Then
                                     If tmp_batchname.Contains("_") Then
-                                        Dim tmpJSN As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_"))
-                                        Dim newJSN As Integer = -1
-                                        If Int32.TryParse(tmpJSN, newJSN) Then
-                                            JSN_as_int64 = newJSN
+                                        Dim tmp_batchID As String = tmp_batchname.Substring(0, tmp_batchname.IndexOf("_"))
+                                        Dim cell_batchID As Integer = -1
+                                        If Int32.TryParse(tmp_batchID, cell_batchID) Then
+                                            batchID_as_int64 = cell_batchID
                                             'a number before the underscore is the batch number, and the name after it is dropped
-                                            tmp_batchname = tmpJSN
+                                            tmp_batchname = tmp_batchID
                                         End If
                                     End If
                                     Try
-                                        Dim newJSN As Integer = -1
+                                        Dim cell_batchID As Integer = -1
                                         ' A whole-number cell becomes the batch number. Anything
-                                        ' else is kept as a batch name, with JSN_as_int64 set to
-                                        ' -1.
-                                        If Int32.TryParse(tmp_batchname, newJSN) Then
+                                        ' else is kept as a batch name, with batchID_as_int64 set
+                                        ' to -1.
+                                        If Int32.TryParse(tmp_batchname, cell_batchID) Then
                                             batchname = ""
-                                            JSN_as_int64 = newJSN
+                                            batchID_as_int64 = cell_batchID
                                         Else
                                             'Continue - this is a batch name string
-                                            JSN_as_int64 = -1
+                                            batchID_as_int64 = -1
                                             batchname = tmp_batchname
                                         End If
                                     Catch ex As Exception
@@ -613,14 +613,14 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                             If batchname <> "" Then
                                 newHeader.defPath = defpathnobatchID & ";BATCHONLY:" & batchname
                             Else
-                                If JSN_as_int64 = -1 Then
+                                If batchID_as_int64 = -1 Then
                                     If newBatchID = -1 Then
                                         newHeader.defPath = defpathnobatchID
                                     Else
                                         newHeader.defPath = defpathnobatchID & ";BATCHID:" & newBatchID
                                     End If
                                 Else
-                                    newHeader.defPath = defpathnobatchID & ";BATCHID:" & JSN_as_int64.ToString
+                                    newHeader.defPath = defpathnobatchID & ";BATCHID:" & batchID_as_int64.ToString
                                 End If
                             End If
                         End If
