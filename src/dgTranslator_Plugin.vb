@@ -183,9 +183,7 @@ Public Class dgTranslator_Plugin
     ''' </summary>
     Private Function dgTranslate(ByRef SampleArray() As ErrorsAndEvents.Dcs_DataPullSession_ChildInfo) As Integer
         Dim rVal As Integer = -1
-        Dim translator As String = TranslatorName
-        Dim transversion As String = Version
-        AddStatusLog("Translator:" & translator & "v." & transversion, LogFile, dcs_Stdio.dcsLogLevel.minimal, dcs_Stdio.dcsLogLevel.minimal)
+        AddStatusLog("Translator:" & TranslatorName & "v." & Version, LogFile, dcs_Stdio.dcsLogLevel.minimal, dcs_Stdio.dcsLogLevel.minimal)
 
         'COMPLETE - parse the dataspecific config information which will be loaded into a structure listing the column of interest
         'COMPLETE - parse each line and determine the JSN/Serial number to look for... - for DB1 format, this will be in the 'serial' column.
@@ -797,7 +795,7 @@ HandleStartData:        'add all the samples as samples with new measurement ind
                                     ' attrib_mapping renames the direction; directions without an
                                     ' entry keep their text.
                                     If custcfg.attrib_mapping.TryGetValue(newm_with_index.MeasDir, tmp_attrib_name) Then
-                                        newm_with_index.MeasDir = tmp_attrib_name.ToString
+                                        newm_with_index.MeasDir = tmp_attrib_name
                                     End If
                                     ' Nominal and limits start at zero, and only the actual is
                                     ' filled from data rows. The actual holds dblNULLVALUE until a
