@@ -217,7 +217,7 @@ Public Class dgTranslator_Plugin
         Catch ex As Exception
             AddStatusLog("***error: " & ex.Message, LogFile, dcs_Stdio.dcsLogLevel.minimal)
             AddStatusLog("***error: " & ex.StackTrace, LogFile, dcs_Stdio.dcsLogLevel.minimal)
-            Return -1
+            Return error_code.general_failure
         End Try
 
         Dim DATE_FORMAT As String = "dd/MM/yyyy HH:mm:ss" 'default value - you can override this with settings from the Defaults section of the config file
